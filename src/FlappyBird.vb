@@ -102,11 +102,10 @@ Public Class FlappyBird
         Sub New(ByVal p As Ped)
             cop = p
             timeSinceLastRocketShoot = Now
-            specialCops.Add(Me)
         End Sub
     End Class
     ''' <summary>
-    ''' This is shared so the nested class constructor can reach it.
+    ''' Each armed cop is added once, by the code that arms it.
     ''' </summary>
     Shared specialCops As New List(Of tSpecialCop)
     Dim copsCont As Int16 = 0
@@ -190,6 +189,9 @@ Public Class FlappyBird
             mMenu.useBorderInsteadOfShadow(True)
 
             mMenu.startUp(myNative.getWidthCoef(), myNative.getHeightCoef())
+
+            BindScriptCommand("mainMenuShow", AddressOf mainMenuShow)
+            BindScriptCommand("mainMenuClose", AddressOf mainMenuClose)
 
             hkShowMenu = Helper.StringToKey(myNative.settingsGetString("hkShowMenu", "hotkeys", "k"), Keys.K)
             hkFlap = Helper.StringToKey(myNative.settingsGetString("hkFlap", "hotkeys", "Space"), Keys.Space)
