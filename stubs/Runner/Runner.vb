@@ -34,6 +34,10 @@ Class HostWindow
         clock.Interval = script.Interval
         AddHandler clock.Tick, AddressOf tickWorld
         clock.Start()
+    End Sub
+
+    ''' <summary>Standard input is read once the window exists, so each line can be passed to it.</summary>
+    Protected Overrides Sub OnLoad(ByVal e As EventArgs)
         Dim reader As New Threading.Thread(AddressOf readConsole) With {.IsBackground = True}
         reader.Start()
     End Sub

@@ -28,8 +28,6 @@ Namespace GTA
         Friend AttachedTo As Entity
         Friend AttachOffset As Vector3
         Friend ReadOnly Radius, Height As Single
-        ''' <summary>What the body touched at the last world step.</summary>
-        Friend Touching As New List(Of Entity)
 
         Protected Sub New(ByVal position As Vector3, ByVal radius As Single, ByVal height As Single)
             ownPosition = position
@@ -134,6 +132,8 @@ Namespace GTA
 
         Public ReadOnly Model As String
         Friend RecordsCollisions, Collided As Boolean
+        ''' <summary>The peds and vehicles it touched at the last world step.</summary>
+        Friend Touching As New List(Of Entity)
 
         Public Sub New(ByVal model As String, ByVal position As Vector3)
             MyBase.New(position, 0.5F, 1.0F)

@@ -71,7 +71,8 @@ Namespace GTA
                 Dim velocity As Vector3 = body.Velocity * (1 - 2 * seconds) + Vector3.WorldDown * (9.8F * seconds)
                 Dim position As Vector3 = body.Position + velocity * seconds
                 If position.Z <= 0 Then
-                    If body.Position.Z > 0 AndAlso TypeOf body Is [Object] Then DirectCast(body, [Object]).Collided = DirectCast(body, [Object]).RecordsCollisions
+                    Dim landing As [Object] = TryCast(body, [Object])
+                    If landing IsNot Nothing AndAlso landing.RecordsCollisions AndAlso body.Position.Z > 0 Then landing.Collided = True
                     position.Z = 0
                     velocity = Vector3.Zero
                 End If
@@ -81,7 +82,7 @@ Namespace GTA
 
             For Each thing As [Object] In Objects
                 Dim touched As [Object] = thing
-                Dim touching As List(Of Entity) = bodies.Where(Function(b) TypeOf b IsNot [Object] AndAlso b.AttachedTo IsNot touched AndAlso b.Collision AndAlso touched.Collision AndAlso touched.Touches(b)).ToList()
+                Dim touching As List(Of Entity) = bodies.Where(Function(b) touched.Collision AndAlso b.Collision AndAlso TypeOf b IsNot [Object] AndAlso b.AttachedTo IsNot touched AndAlso touched.Touches(b)).ToList()
                 If thing.RecordsCollisions AndAlso touching.Except(thing.Touching).Any() Then thing.Collided = True
                 thing.Touching = touching
             Next
