@@ -24,7 +24,7 @@ Public Class FlappyBirdTests
         Press(Keys.M, Keys.Enter)
         Ticks(1)
 
-        Assert.NotNull(Host.Objects.Find(Function(o) o.Model = "my_mask"))
+        Assert.NotNull(ObjectOf("my_mask"))
         Dim climb As Single = Flier.Velocity.Z
         Flap()
         Assert.Equal(climb + 10, Flier.Velocity.Z, 2)
@@ -67,7 +67,7 @@ Public Class FlappyBirdTests
         StartMode(0)
 
         Assert.True(OnFlier())
-        Dim mask As GTA.Object = Host.Objects.Find(Function(o) o.Model = "ec_so_light")
+        Dim mask As GTA.Object = ObjectOf("ec_so_light")
         Assert.True(mask.Visible)
         Assert.True(mask.Position.DistanceTo(PlayerPed.GetBonePosition(Bone.Head)) < 1)
         Assert.Contains("Mode: One chance", Frame())
@@ -318,7 +318,7 @@ Public Class FlappyBirdTests
         Press(Keys.K, Keys.Up, Keys.Enter)
 
         Assert.False(OnFlier())
-        Assert.False(Host.Objects.Find(Function(o) o.Model = "ec_so_light").Visible)
+        Assert.False(ObjectOf("ec_so_light").Visible)
         Assert.Same(Host.GameCamera, Game.CurrentCamera)
         Assert.Equal(flier.Velocity.Z - 0.5, PlayerPed.Velocity.Z, 3)
         Assert.DoesNotContain("Mode: One chance", Frame())

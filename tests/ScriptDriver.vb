@@ -53,9 +53,13 @@ Public MustInherit Class ScriptDriver
 
     Protected ReadOnly Property Flier As GTA.Object
         Get
-            Return Host.Objects.Find(Function(o) o.Model = "cj_fileing_cab_1")
+            Return ObjectOf("cj_fileing_cab_1")
         End Get
     End Property
+
+    Protected Function ObjectOf(ByVal model As String) As GTA.Object
+        Return Host.Objects.Find(Function(o) o.Model = model)
+    End Function
 
     Protected ReadOnly Property PlayerPed As Ped
         Get
