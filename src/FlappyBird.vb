@@ -464,6 +464,7 @@ Public Class FlappyBird
             For Each obj As GTA.Object In World.GetAllObjects("cj_fileing_cab_1")
                 If Exists(obj) Then
                     obj.Detach()
+                    flappyObject = obj
                     Exit For
                 End If
             Next

@@ -71,6 +71,12 @@ Public Class FlappyBirdTests
         Assert.True(mask.Visible)
         Assert.True(mask.Position.DistanceTo(PlayerPed.GetBonePosition(Bone.Head)) < 1)
         Assert.Contains("Mode: One chance", Frame())
+
+        ' A reloaded script takes the cabinet left in the world instead of adding another.
+        script = New FlappyBird()
+        StartMode(0)
+        Assert.Single(World.GetAllObjects("cj_fileing_cab_1"))
+        Assert.True(OnFlier())
     End Sub
 
     <Fact>
