@@ -4,7 +4,7 @@ Public Class FlappyBirdTests
     Private Const Title As String = "Flappy IV - Select mode:"
 
     <Fact>
-    Public Sub J1_AFirstStartWritesEveryDefaultWithEncryptedScores()
+    Public Sub AFirstStartWritesEveryDefaultWithEncryptedScores()
         Load()
 
         Assert.Contains("Flappy Bird script v1.1 by PelriRia and Torvaren", Host.ConsoleLines)
@@ -33,7 +33,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J2_MenuShowsTheModesWrapsClosesAndAnswersCommands()
+    Public Sub MenuShowsTheModesWrapsClosesAndAnswersCommands()
         Load()
         Press(Keys.K)
         Dim texts As List(Of String) = Frame()
@@ -62,7 +62,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J3_ChoosingAModeStartsAFlightWithTheMaskOn()
+    Public Sub ChoosingAModeStartsAFlightWithTheMaskOn()
         Load()
         StartMode(0)
 
@@ -80,7 +80,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J3_NoFlightInsideAVehicle()
+    Public Sub NoFlightInsideAVehicle()
         Load()
         PlayerPed.CurrentVehicle = Host.AddVehicle(Vector3.Zero)
         StartMode(0)
@@ -92,7 +92,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J4_FlapsAreLimitedTheMouseSteersAndTheCameraFollows()
+    Public Sub FlapsAreLimitedTheMouseSteersAndTheCameraFollows()
         Load()
         Dim flier As GTA.Object = StartMode(2)
         Dim climb As Single = flier.Velocity.Z
@@ -111,7 +111,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J4_PadButtonAFlapsAndTheLeftStickSteers()
+    Public Sub PadButtonAFlapsAndTheLeftStickSteers()
         Load()
         Dim flier As GTA.Object = StartMode(2)
         SetField("timeWaitFlapAgain", Now.AddSeconds(-1))
@@ -126,7 +126,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J5_HittingACopScoresItsBonusTakesItsMoneyAndHeals()
+    Public Sub HittingACopScoresItsBonusTakesItsMoneyAndHeals()
         Load()
         Dim cop As Ped = Host.AddPed(New Vector3(0, 40, 0), PedType.Cop)
         cop.Money = 30
@@ -166,7 +166,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J6_ACrashOnACarDamagesItAndEndsOneChance()
+    Public Sub ACrashOnACarDamagesItAndEndsOneChance()
         Load()
         StartMode(0)
         Dim car As Vehicle = Host.AddVehicle(Flier.Position - New Vector3(0, 0, 1))
@@ -181,7 +181,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J6_FreeModeGoesOnWithAFlapOnceThePlayerIsUp()
+    Public Sub FreeModeGoesOnWithAFlapOnceThePlayerIsUp()
         Load()
         StartMode(2).Velocity = New Vector3(0, 0, -200)
         Ticks(1)
@@ -196,7 +196,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J7_TimeLimitCountsDownFromTheLastHitAndEndsTheRun()
+    Public Sub TimeLimitCountsDownFromTheLastHitAndEndsTheRun()
         Load()
         Dim ped As Ped = Host.AddPed(New Vector3(0, 40, 0), PedType.Civilian)
         StartMode(1)
@@ -215,7 +215,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J8_TheSecondCopHitArmsCopsOnceAndTheirRocketEndsTheFlight()
+    Public Sub TheSecondCopHitArmsCopsOnceAndTheirRocketEndsTheFlight()
         Load()
         Dim first As Ped = Host.AddPed(New Vector3(0, 40, 0), PedType.Cop)
         Dim second As Ped = Host.AddPed(New Vector3(5, 40, 0), PedType.Cop)
@@ -245,7 +245,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J8_FreeModeFlapsFrom75ScareArmAndMakeNearPedsDive()
+    Public Sub FreeModeFlapsFrom75ScareArmAndMakeNearPedsDive()
         Load()
         Dim nearPed As Ped = Host.AddPed(New Vector3(2, 2, 0), PedType.Civilian)
         Dim farPed As Ped = Host.AddPed(New Vector3(0, 25, 0), PedType.Civilian)
@@ -263,7 +263,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J9_ANewBestIsSavedEncryptedAndReadBackAtTheNextStart()
+    Public Sub ANewBestIsSavedEncryptedAndReadBackAtTheNextStart()
         Load()
         Dim ped As Ped = Host.AddPed(New Vector3(0, 40, 0), PedType.Civilian)
         StartMode(0)
@@ -282,7 +282,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J9_RetryWaitsOneAndAHalfSecondsThenSpaceRestartsAndGGivesUp()
+    Public Sub RetryWaitsOneAndAHalfSecondsThenSpaceRestartsAndGGivesUp()
         Load()
         StartMode(0).Velocity = New Vector3(0, 0, -200)
         Ticks(2)
@@ -303,7 +303,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J9_DeathEndsTheRunAndARespawnClearsThePanel()
+    Public Sub DeathEndsTheRunAndARespawnClearsThePanel()
         Load()
         StartMode(2)
         PlayerPed.Health = -1
@@ -317,7 +317,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J10_GiveUpFromTheMenuDropsThePlayer()
+    Public Sub GiveUpFromTheMenuDropsThePlayer()
         Load()
         Dim flier As GTA.Object = StartMode(0)
         Ticks(2)
@@ -331,7 +331,7 @@ Public Class FlappyBirdTests
     End Sub
 
     <Fact>
-    Public Sub J11_TheBoxShowsEachModesBestAndOnlyTimeLimitShowsTheTimeLeft()
+    Public Sub TheBoxShowsEachModesBestAndOnlyTimeLimitShowsTheTimeLeft()
         Dim natives As New SomeNativeCalls
         Dim ini As String = "[general]" & vbLf & "bestScore_m1=" & natives.Encrypt("3") & vbLf & "bestScore_m2=" & natives.Encrypt("4") & vbLf & "bestScore_m3=" & natives.Encrypt("5")
         Load(ini)
