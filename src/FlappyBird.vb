@@ -373,8 +373,7 @@ Public Class FlappyBird
     ''' </summary>
     Private Sub fakeKeyDown(ByVal key As Keys)
         If key = hkFlap AndAlso bFlappyOK Then
-            Dim tmpNow As Date = Now
-            If tmpNow.Subtract(timeWaitFlapAgain).TotalMilliseconds > 100 Then
+            If Now.Subtract(timeWaitFlapAgain).TotalMilliseconds > 100 Then
                 timeWaitFlapAgain = Now
                 ' A zero downForce removes the downward pull. It grows back by 0.05 a tick,
                 ' reaching 1 after 20 ticks, about 200 ms at a 10 ms interval.
@@ -693,8 +692,8 @@ Public Class FlappyBird
 
                     ' Stick values are scaled down, X by 0.04 and Y by 0.02. The mouse uses raw
                     ' pixel movement.
-                    tmpVector2.X = CType(myControl.leftSitck_x, GTA.Native.Parameter).Value * 0.04
-                    tmpVector2.Y = CType(myControl.leftSitck_y, GTA.Native.Parameter).Value * 0.02
+                    tmpVector2.X = myControl.leftSitck_x.Value * 0.04
+                    tmpVector2.Y = myControl.leftSitck_y.Value * 0.02
                 Else
                     tmpVector2 = Game.Mouse.MovementPixel
                 End If
