@@ -692,8 +692,8 @@ Public Class FlappyBird
 
                     ' Stick values are scaled down, X by 0.04 and Y by 0.02. The mouse uses raw
                     ' pixel movement.
-                    tmpVector2.X = myControl.leftSitck_x.Value * 0.04
-                    tmpVector2.Y = myControl.leftSitck_y.Value * 0.02
+                    tmpVector2.X = myControl.leftStick_x.Value * 0.04
+                    tmpVector2.Y = myControl.leftStick_y.Value * 0.02
                 Else
                     tmpVector2 = Game.Mouse.MovementPixel
                 End If

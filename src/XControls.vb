@@ -3,8 +3,8 @@ Public Class XControls
     Public ReadOnly BUTTON_A As Integer = 16
     Public ReadOnly BUTTON_B As Integer = 17
     ''' <summary>The left stick, filled by UpdateAnalogueSticksData.</summary>
-    Public leftSitck_x As New Native.Pointer(GetType(Integer))
-    Public leftSitck_y As New Native.Pointer(GetType(Integer))
+    Public leftStick_x As New Native.Pointer(GetType(Integer))
+    Public leftStick_y As New Native.Pointer(GetType(Integer))
 
     Public ReadOnly Property usingController As Boolean
         Get
@@ -21,6 +21,6 @@ Public Class XControls
     End Function
 
     Public Sub UpdateAnalogueSticksData(ByVal pad As Integer)
-        Native.Function.Call("GET_POSITION_OF_ANALOGUE_STICKS", pad, leftSitck_x, leftSitck_y, New Native.Pointer(GetType(Integer)), New Native.Pointer(GetType(Integer)))
+        Native.Function.Call("GET_POSITION_OF_ANALOGUE_STICKS", pad, leftStick_x, leftStick_y, New Native.Pointer(GetType(Integer)), New Native.Pointer(GetType(Integer)))
     End Sub
 End Class
